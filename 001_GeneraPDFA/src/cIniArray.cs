@@ -1,0 +1,31 @@
+using System;
+using System.IO;
+
+namespace GeneraPDFA
+{
+    /// <summary>
+    /// lectura de valores de archivos INI
+    /// </summary>
+    public static class cIniArray
+    {
+        /// <summary>
+        /// Devuelve el valor de la clave en la seccion, o defaultValue si el archivo, la seccion o la clave no existen
+        /// </summary>
+        public static string IniGet(string fileName, string section, string key, string defaultValue)
+        {
+            if (!File.Exists(fileName))
+                return defaultValue;
+            bool inSection = false;
+            foreach (string line in File.ReadAllLines(fileName))
+            {
+                string text = line.Trim();
+                if (text.StartsWith("[") && text.EndsWith("]"))
+                    inSection = string.Equals(text.Substring(1, text.Length - 2).Trim(), section, StringComparison.OrdinalIgnoreCase);
+                else if (inSection && text.IndexOf('=') > 0 && !text.StartsWith(";")
+                         && string.Equals(text.Substring(0, text.IndexOf('=')).Trim(), key, StringComparison.OrdinalIgnoreCase))
+                    return text.Substring(text.IndexOf('=') + 1).Trim();
+            }
+            return defaultValue;
+        }
+    }
+}
