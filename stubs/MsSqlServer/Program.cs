@@ -254,7 +254,7 @@ class Session
             (kinds[i], sizes[i]) = type == typeof(short) ? (Kind.Integer, (byte)2) : type == typeof(int) ? (Kind.Integer, (byte)4)
                 : type == typeof(long) ? (Kind.Integer, (byte)8) : type == typeof(double) ? (Kind.Float, (byte)8)
                 : type == typeof(float) ? (Kind.Float, (byte)4) : type == typeof(bool) ? (Kind.Boolean, (byte)1)
-                : type == typeof(DateTime) ? (Kind.DateTime, (byte)8) : type == typeof(decimal) ? (Kind.Decimal, (byte)17) : (Kind.Text, (byte)0);
+                : type == typeof(DateTime) || type == typeof(DateOnly) ? (Kind.DateTime, (byte)8) : type == typeof(decimal) ? (Kind.Decimal, (byte)17) : (Kind.Text, (byte)0);
             w.Write(0u);
             w.Write((ushort)0x0001);
             switch (kinds[i])
@@ -305,7 +305,7 @@ class Session
                 w.Write((byte)((bool)value ? 1 : 0));
                 break;
             case Kind.DateTime:
-                var date = (DateTime)value;
+                var date = value is DateOnly day ? day.ToDateTime(TimeOnly.MinValue) : (DateTime)value;
                 long days = (long)(date.Date - new DateTime(1900, 1, 1)).TotalDays;
                 long ticks = (long)Math.Round(date.TimeOfDay.Ticks * 300.0 / TimeSpan.TicksPerSecond);
                 if (ticks >= 300L * 86400) { days++; ticks -= 300L * 86400; }
