@@ -1,6 +1,10 @@
 Imports System.IO
 Imports System.Text
 Imports System.Web
+Imports Xunit
+
+' HttpContext.Current and the cached configuration are shared, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' A request of the tests for HttpContext: a path and query, an optional POST body with its content
@@ -76,6 +80,9 @@ Public Class TestRequest
     End Function
     Public Overrides Function IsSecure() As Boolean
         Return _https
+    End Function
+    Public Overrides Function GetServerVariable(ByVal name As String) As String
+        Return If(name = "HTTPS", If(_https, "on", "off"), Nothing)
     End Function
     Public Overrides Function GetAppPath() As String
         Return "/"
