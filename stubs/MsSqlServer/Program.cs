@@ -4,6 +4,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Numerics;
@@ -198,7 +199,7 @@ class Session
             DoneToken(w, DoneProc, DoneError, 0, 0);
             return;
         }
-        Execute((string)values[0].Value, values.GetRange(Math.Min(2, values.Count), values.Count - Math.Min(2, values.Count)), true, w);
+        Execute((string)values[0].Value, values.Skip(2).ToList(), true, w);
     }
 
     // EXEC name args becomes a call of the PostgreSQL function of that name; other SQL goes on as
