@@ -11,12 +11,12 @@ Imports Xunit
 Public Class MailTests
 
     Private Shared ReadOnly Port As Integer = CInt(If(Environment.GetEnvironmentVariable("SMTP_PORT"), "2525"))
+    Private Shared ReadOnly LogPath As String = If(Environment.GetEnvironmentVariable("SMTP_LOG"), "/tmp/quarimex-smtp.log")
 
     ''' <summary>The message with that subject as the server printed it, or "" when none came.</summary>
     Friend Shared Function Received(ByVal subject As String) As String
-        Dim logPath As String = If(Environment.GetEnvironmentVariable("SMTP_LOG"), "/tmp/quarimex-smtp.log")
         For i As Integer = 1 To 50
-            Dim log As String = File.ReadAllText(logPath)
+            Dim log As String = File.ReadAllText(LogPath)
             Dim at As Integer = log.IndexOf("Subject: " & subject, StringComparison.Ordinal)
             If at >= 0 AndAlso log.IndexOf("END MESSAGE", at, StringComparison.Ordinal) > 0 Then
                 Dim start As Integer = log.LastIndexOf("MESSAGE FOLLOWS", at, StringComparison.Ordinal)
@@ -68,7 +68,7 @@ Public Class MailTests
         Dim marker As String = "marker " & Guid.NewGuid().ToString("N")
         Mail.SendMail("a@b.mx", "c@d.mx", marker, False, "x", CType(Nothing, String()), "127.0.0.1", Port)
         Assert.NotEqual("", Received(marker))
-        Assert.DoesNotContain(subject, File.ReadAllText(If(Environment.GetEnvironmentVariable("SMTP_LOG"), "/tmp/quarimex-smtp.log")))
+        Assert.DoesNotContain(subject, File.ReadAllText(LogPath))
 
         Assert.Throws(Of SmtpException)(Sub() Mail.SendMail("a@b.mx", "c@d.mx", "x", False, "x", CType(Nothing, Attachment), "127.0.0.1", 1))
     End Sub
