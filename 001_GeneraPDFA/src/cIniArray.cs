@@ -19,11 +19,12 @@ namespace GeneraPDFA
             foreach (string line in File.ReadAllLines(fileName))
             {
                 string text = line.Trim();
+                int equals = text.IndexOf('=');
                 if (text.StartsWith("[") && text.EndsWith("]"))
                     inSection = string.Equals(text.Substring(1, text.Length - 2).Trim(), section, StringComparison.OrdinalIgnoreCase);
-                else if (inSection && text.IndexOf('=') > 0 && !text.StartsWith(";")
-                         && string.Equals(text.Substring(0, text.IndexOf('=')).Trim(), key, StringComparison.OrdinalIgnoreCase))
-                    return text.Substring(text.IndexOf('=') + 1).Trim();
+                else if (inSection && equals > 0 && !text.StartsWith(";")
+                         && string.Equals(text.Substring(0, equals).Trim(), key, StringComparison.OrdinalIgnoreCase))
+                    return text.Substring(equals + 1).Trim();
             }
             return defaultValue;
         }
