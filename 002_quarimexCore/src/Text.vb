@@ -12,7 +12,9 @@ Public NotInheritable Class Text
         If Len(filename) > 0 Then
             ' The encoding is detected from a byte order mark, else UTF-8 is used; a missing file
             ' throws.
-            Return New StreamReader(File.OpenRead(filename)).ReadToEnd
+            Using reader As New StreamReader(File.OpenRead(filename))
+                Return reader.ReadToEnd
+            End Using
         Else
             Return String.Empty
         End If

@@ -41,7 +41,11 @@ Public NotInheritable Class Xml
         xwriter = New XmlTextWriter(writer)
         ' The reader starts in its initial state, so WriteNode copies the whole document. False
         ' means default attributes are not added.
-        xwriter.WriteNode(reader, False)
+        Try
+            xwriter.WriteNode(reader, False)
+        Finally
+            reader.Close()
+        End Try
 
         Return writer.ToString()
 

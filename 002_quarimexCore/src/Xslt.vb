@@ -66,7 +66,9 @@ Public NotInheritable Class Xslt
         writer = New IO.StringWriter(Globalization.CultureInfo.InvariantCulture)
 
         ' The source is read from the address with default reader settings, which reject DTDs.
-        xslTransform.Transform(XmlReader.Create(xml.ToString), XmlWriter.Create(writer, xslTransform.OutputSettings()))
+        Using reader As XmlReader = XmlReader.Create(xml.ToString)
+            xslTransform.Transform(reader, XmlWriter.Create(writer, xslTransform.OutputSettings()))
+        End Using
 
         Return writer.ToString
 

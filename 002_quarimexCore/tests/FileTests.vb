@@ -20,6 +20,7 @@ Public Class FileTests
         Assert.Equal("línea 1" & vbCrLf & "línea 2", Text.ReadFile("  " & path & " "))
         Assert.Equal("", Text.ReadFile("   "))
         Assert.Throws(Of FileNotFoundException)(Function() Text.ReadFile(path & ".missing"))
+        File.WriteAllText(path, "released")
     End Sub
 
     <Fact>
@@ -27,9 +28,11 @@ Public Class FileTests
         Dim path As String = WriteTemp(".xml", "<list><item name=""a""/></list>")
         Assert.Equal("<list><item name=""a"" /></list>", Xml.Read(New Uri(path)))
         Assert.Equal(Xml.Read(New Uri(path)), Xslt.Read(New Uri(path)))
+        File.WriteAllText(path, "released")
 
         Dim withDtd As String = WriteTemp(".xml", "<!DOCTYPE list [<!ENTITY e ""x"">]><list>&e;</list>")
         Assert.Throws(Of XmlException)(Function() Xml.Read(New Uri(withDtd)))
+        File.WriteAllText(withDtd, "released")
     End Sub
 
     <Fact>
@@ -46,7 +49,9 @@ Public Class FileTests
         Dim stylesheetUri As New Uri(WriteTemp(".xsl", Stylesheet))
         Dim source As String = "<list><item name=""a""/><item name=""b""/></list>"
         Assert.Equal("a;b;", Xslt.Transform(source, stylesheetUri))
-        Assert.Equal("a;b;", Xslt.Transform(New Uri(WriteTemp(".xml", source)), stylesheetUri))
+        Dim sourcePath As String = WriteTemp(".xml", source)
+        Assert.Equal("a;b;", Xslt.Transform(New Uri(sourcePath), stylesheetUri))
+        File.WriteAllText(sourcePath, "released")
     End Sub
 
 End Class

@@ -40,8 +40,10 @@ Public Class MailTests
     <Fact>
     Public Sub EachFormDeliversItsMessageAndAttachments()
         Dim subject As String = "list " & Guid.NewGuid().ToString("N")
+        Dim first As String = Attachment("recibo uno")
         Mail.SendMail("portal@empresa.com.mx", "ana@empresa.com.mx", subject, False, "Recibos adjuntos",
-                      {Attachment("recibo uno"), "  ", Attachment("recibo dos")}, "127.0.0.1", Port)
+                      {first, "  ", Attachment("recibo dos")}, "127.0.0.1", Port)
+        File.WriteAllText(first, "released")
         Dim message As String = Received(subject)
         Assert.Contains("To: ana@empresa.com.mx", message)
         Assert.Contains(Base64("recibo uno"), message)
@@ -62,8 +64,10 @@ Public Class MailTests
     <Fact>
     Public Sub AMissingAttachmentOrServerThrowsAndSendsNothing()
         Dim subject As String = "missing " & Guid.NewGuid().ToString("N")
-        Dim missing As String = Attachment("") & ".missing"
-        Assert.Throws(Of FileNotFoundException)(Sub() Mail.SendMail("a@b.mx", "c@d.mx", subject, False, "x", {missing}, "127.0.0.1", Port))
+        Dim opened As String = Attachment("")
+        Dim missing As String = opened & ".missing"
+        Assert.Throws(Of FileNotFoundException)(Sub() Mail.SendMail("a@b.mx", "c@d.mx", subject, False, "x", {opened, missing}, "127.0.0.1", Port))
+        File.WriteAllText(opened, "released")
         Assert.Throws(Of FileNotFoundException)(Sub() Mail.SendMail("a@b.mx", "c@d.mx", subject, False, "x", missing, "127.0.0.1", Port))
         Dim marker As String = "marker " & Guid.NewGuid().ToString("N")
         Mail.SendMail("a@b.mx", "c@d.mx", marker, False, "x", CType(Nothing, String()), "127.0.0.1", Port)

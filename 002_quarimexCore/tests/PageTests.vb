@@ -20,9 +20,9 @@ Public Class PageTests
         Assert.Equal(expected, Page.Javascript.FillComboBox("emp", 1, "2", Records(), "id", "name"))
         Assert.Equal(expected, Page.Javascript.FillComboBox("emp", 1, "2", tables, "id", "name"))
         Assert.Equal(expected, Page.Javascript.FillComboBox("emp", 1, "2", lists, "id", "name"))
-        Assert.Equal("parent.document.forms[0].elements[""emp""].options[0] = new Option(""ANA LOPEZ - LEON - "",""1"");" &
+        Assert.Equal("parent.document.forms[0].elements[""emp""].options[0] = new Option(""ANA LOPEZ - LEON"",""1"");" &
                      "parent.document.forms[0].elements[""emp""].options[0].selected=true;" & vbCrLf &
-                     "parent.document.forms[0].elements[""emp""].options[1] = new Option(""juan \""el\"" perez - PUEBLA - "",""2"");",
+                     "parent.document.forms[0].elements[""emp""].options[1] = new Option(""juan \""el\"" perez - PUEBLA"",""2"");",
                      Page.Javascript.FillComboBox("emp", 0, "1", Records(), "id", {"name", "city"}, False, True, " - "))
         Assert.Equal("", Page.Javascript.FillComboBox("emp", -1, "1", Records(), "id", "name"))
     End Sub

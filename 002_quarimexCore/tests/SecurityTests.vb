@@ -16,11 +16,15 @@ Public Class SecurityTests
 
     <Fact>
     Public Sub GenerateNewPasswordStaysWithinItsBoundsAndCharacters()
+        Dim firstCharacters As String = ""
         For i As Integer = 1 To 50
             Dim password As String = DpApi.GenerateNewPassword(8, 12)
             Assert.InRange(password.Length, 8, 12)
             Assert.Matches("^[A-HJ-NP-Za-km-np-z2-9]+$", password)
+            firstCharacters &= password(0)
         Next
+        ' Either character group can come first.
+        Assert.Matches("[2-9]", firstCharacters)
         Assert.Equal(6, DpApi.GenerateNewPassword(6, 6).Length)
         Assert.Equal("", DpApi.GenerateNewPassword(12, 8))
         Assert.Equal("", DpApi.GenerateNewPassword(0, 8))

@@ -43,7 +43,7 @@ Namespace ExceptionHandler
             ' Any exception from the conversion yields the default instead of reaching the caller.
             Try
                 ' Try to return the value
-                Return Convert.ToInt32(returnValue, 0)
+                Return Convert.ToInt32(returnValue, [default])
             Catch ex As Exception
                 ' probably the config value is not in an Number format. Return the default argument.
                 Return [default]

@@ -236,7 +236,7 @@ Public NotInheritable Class DpApi
 
                 Else
 
-                    myIndex = NextInt(rndGenerator, 0, indexLimit)
+                    myIndex = NextInt(rndGenerator, 0, indexLimit + 1)
 
                 End If
 
@@ -316,6 +316,8 @@ Public NotInheritable Class DpApi
                 End If
 
             Next
+
+            rndGenerator.Dispose()
 
             ' Return the new random password
             Return New String(resultBuffer)

@@ -35,8 +35,9 @@ Public NotInheritable Class Cookie
                     ReadValue = Security.DpApi.Decrypt(context.Server.UrlDecode(ReadValue), key, Security.DpApi.Scope.LocalMachine)
                 End If
             Catch
-                ' Failures are not rethrown.
+                ' Failures are not rethrown; the default is returned instead.
                 Err.Clear()
+                ReadValue = defaultValue
             End Try
         End If
     End Function

@@ -273,6 +273,7 @@ Public NotInheritable Class Page
 
                         javascript.Append(dataTextColumnNamesSeparator)
                     Next
+                    javascript.Length -= Len(dataTextColumnNamesSeparator)
 
                     ' Closes the text literal and passes the escaped value as the Option value.
                     javascript.AppendFormat(""",""{0}"");", Convert.ToJavascript(optionValue))

@@ -45,9 +45,11 @@ Public NotInheritable Class Mail
                                ByVal server As String, ByVal port As Integer, _
                                Optional ByVal credentials As NetworkCredential = Nothing)
 
+        Dim myMessage As MailMessage = Nothing
+
         Try
 
-            Dim myMessage As New MailMessage(from, [to], subject, body)
+            myMessage = New MailMessage(from, [to], subject, body)
             myMessage.IsBodyHtml = isBodyHtml
 
             ' IsArray is False for Nothing, so a null array sends the message without attachments.
@@ -72,14 +74,22 @@ Public NotInheritable Class Mail
 
             client.Send(myMessage)
 
-            ' Disposing the message also disposes its attachments, which releases the opened
-            ' files.
+            ' Disposing the attachments releases the opened files; Mono's MailMessage.Dispose
+            ' leaves them open.
+            myMessage.Attachments.Dispose()
             myMessage.Dispose()
             myMessage = Nothing
 
             client = Nothing
 
         Catch
+
+            ' Releases the attachments already opened before rethrowing.
+            If Not IsNothing(myMessage) Then
+                myMessage.Attachments.Dispose()
+                myMessage.Dispose()
+            End If
+            myMessage = Nothing
 
             ' The exception is rethrown unchanged, keeping the original stack trace.
             Throw
