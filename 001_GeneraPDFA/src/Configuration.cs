@@ -12,31 +12,31 @@ namespace GeneraPDFA
         {
             get
             {
-                string connectionstringtype = "";
+                string encryptedconnectionstring = "";
                 string connectionstringattributes = "";
                 string servername = "";
-                string instancename = "";
+                string userid = "";
                 string database = "";
-                string user = "";
+                string trustedconnection = "";
                 string password = "";
 
-                connectionstringtype = cIniArray.IniGet(".\\Conexion.INI", "APSICs", "Cs", "").Trim();
-                connectionstringattributes = Strings.Trim(Desencripta.DecryptedPassword(connectionstringtype));
+                encryptedconnectionstring = cIniArray.IniGet(".\\Conexion.INI", "APSICs", "Cs", "").Trim();
+                connectionstringattributes = Strings.Trim(Desencripta.DecryptedPassword(encryptedconnectionstring));
 
                 servername = Strings.Trim(Strings.Mid(connectionstringattributes, 10, 100));
-                instancename = Strings.Trim(Strings.Mid(connectionstringattributes, 137, 100));
+                userid = Strings.Trim(Strings.Mid(connectionstringattributes, 137, 100));
                 password = Strings.Trim(Strings.Mid(connectionstringattributes, 247, 100));
                 database = Strings.Trim(Strings.Mid(connectionstringattributes, 356, 100));
-                user = Strings.Trim(Strings.Mid(connectionstringattributes, 125, 3));
+                trustedconnection = Strings.Trim(Strings.Mid(connectionstringattributes, 125, 3));
 
-                if ((string.CompareOrdinal(user, ".T.") == 0))
+                if (string.CompareOrdinal(trustedconnection, ".T.") == 0)
                 {
 
                     return $"Server={servername};Database={database};Trusted_Connection=True;";
                 }
                 else
                 {
-                    return $"Data Source={servername};Initial Catalog={database};User Id={instancename};Password={password};";
+                    return $"Data Source={servername};Initial Catalog={database};User Id={userid};Password={password};";
                 }
             }
         }

@@ -12,12 +12,9 @@ namespace GeneraPDFA
         /// <returns></returns>
         public static Hashtable[] GetPortalEmployeeInformationOtherReport(int companyId, int employeeId)
         {
-            Hashtable[] sqlHt;
-            string strSql = null;
-            sqlHt = null;
-            strSql = string.Format("EXECUTE GetPortalEmployeeInformationOtherReport '{0}', '{1}'", companyId, employeeId);
+            Hashtable[] sqlHt = null;
+            string strSql = string.Format("EXECUTE GetPortalEmployeeInformationOtherReport '{0}', '{1}'", companyId, employeeId);
             quarimex.Core.Sql.MsSql.ExecuteQuery(strSql, ref sqlHt, Configuration.ConnectionString);
-            strSql = null;
             return sqlHt;
         }
 

@@ -1,5 +1,4 @@
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace GeneraPDFA
 {
@@ -13,19 +12,13 @@ namespace GeneraPDFA
         public static string DecryptedPassword(string UserPassword)
         {
             int i, j, k;
-            string psDecrypt;
-            string psPassword = "";
-            psDecrypt = "";
-            psPassword = UserPassword;
-            psDecrypt = "";
-            int NCon_10 = 1;
-            int NCon_11 = Strings.Len(psPassword);
-            for (i = NCon_10; i <= NCon_11; i++)
+            string psDecrypt = "";
+            for (i = 1; i <= Strings.Len(UserPassword); i++)
             {
                 j = i % 3;
-                k = Strings.Asc(Strings.Mid(psPassword, i, 1));
+                k = Strings.Asc(Strings.Mid(UserPassword, i, 1));
 
-                psDecrypt = psDecrypt + Conversions.ToString(Strings.Chr(checked(k - 10 + j)));
+                psDecrypt = psDecrypt + Strings.Chr(k - 10 + j);
             }
             return psDecrypt;
         }
