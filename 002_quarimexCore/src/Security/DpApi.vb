@@ -157,7 +157,7 @@ Public NotInheritable Class DpApi
     End Function
 #End Region
 
-#Region "GenerateNewPassword(Integer minimimLenght, Integer maximumLenght)"
+#Region "GenerateNewPassword(Integer minimumLength, Integer maximumLength)"
     ''' <summary>
     ''' Returns a password whose random length lies between minimumLength and maximumLength
     ''' inclusive. Non-positive or reversed bounds, or any failure, give "".
@@ -185,7 +185,7 @@ Public NotInheritable Class DpApi
 
             For i = 0 To charsLen.Length - 1
 
-                ' ...and store this number in an array as well
+                ' Store the number of characters of each group in an array
 
                 charsLen(i) = chars(i).Length
 
@@ -196,7 +196,7 @@ Public NotInheritable Class DpApi
 
             Dim charsIndexes(chars.Length - 1) As Integer
 
-            ' Assign an integer in 0..Len(chars) range to the elements of CharsIdxs
+            ' Assign an integer in 0..Len(chars) range to the elements of charsIndexes
 
             For i = 0 To charsIndexes.Length - 1
 
@@ -223,34 +223,33 @@ Public NotInheritable Class DpApi
 
             End If
 
-            Dim indexLimit, CharsLen1, myIndex As Integer
+            Dim indexLimit, position, randomIndex As Integer
 
             indexLimit = charsIndexes.Length - 1
 
-            For CharsLen1 = 0 To resultBuffer.Length - 1
+            For position = 0 To resultBuffer.Length - 1
 
                 If indexLimit = 0 Then
 
 
-                    myIndex = 0
+                    randomIndex = 0
 
                 Else
 
-                    myIndex = NextInt(rndGenerator, 0, indexLimit + 1)
+                    randomIndex = NextInt(rndGenerator, 0, indexLimit + 1)
 
                 End If
 
-                ' Use strRandomIndex to get the index of a character group in ChIdxs, then store this index to strIndex
+                ' Use randomIndex to get the index of a character group in charsIndexes, then store this index to groupIndex
 
-                Dim strIndex As Integer = charsIndexes(myIndex)
+                Dim groupIndex As Integer = charsIndexes(randomIndex)
 
-                ' Initialize strRandomPosLimit with the number of characters in the selected group minus 1,
-                ' then store it to strPassChars1
+                ' Initialize charsPositionLimit with the number of characters in the selected group minus 1
 
-                Dim charsPositionLimit As Integer = charsLen(strIndex) - 1
+                Dim charsPositionLimit As Integer = charsLen(groupIndex) - 1
 
-                ' Use strPosLimit to randomly choose a position in the chsArray group
-                ' , then store it to strRandomPos
+                ' Use charsPositionLimit to randomly choose a position in the chars group,
+                ' then store it to charsRndPosition
 
                 Dim charsRndPosition As Integer
 
@@ -266,10 +265,10 @@ Public NotInheritable Class DpApi
                     charsRndPosition = NextInt(rndGenerator, 0, charsPositionLimit + 1)
                 End If
 
-                ' Use intStrRandomPos1 and intstrIndex1 as indexers in chsArray to get a character
-                ' that's randomly chosen, then store this character to a local string variable.
+                ' Use charsRndPosition and groupIndex as indexers in chars to get a character
+                ' that's randomly chosen, then store this character in resultBuffer.
 
-                resultBuffer(CharsLen1) = chars(strIndex)(charsRndPosition)
+                resultBuffer(position) = chars(groupIndex)(charsRndPosition)
 
                 ' With one character left it was just taken, so the group is refilled to its full
                 ' length.
@@ -278,23 +277,23 @@ Public NotInheritable Class DpApi
                     ' If a group has only one character in it,
                     ' then re-initialize this entry to its maximum available number in charsLen array
 
-                    charsLen(strIndex) = chars(strIndex).Length
+                    charsLen(groupIndex) = chars(groupIndex).Length
 
                 Else
 
                     ' If it has more than one character, then swap the last item in that subgroup
-                    ' with the item pointed to by RndPos, to prevent further duplicate selection
+                    ' with the item pointed to by charsRndPosition, to prevent further duplicate selection
 
                     If charsPositionLimit <> charsRndPosition Then
-                        Dim tmpChar As Char = chars(strIndex)(charsPositionLimit)
-                        chars(strIndex)(charsPositionLimit) = chars(strIndex)(charsRndPosition)
-                        chars(strIndex)(charsRndPosition) = tmpChar
+                        Dim tmpChar As Char = chars(groupIndex)(charsPositionLimit)
+                        chars(groupIndex)(charsPositionLimit) = chars(groupIndex)(charsRndPosition)
+                        chars(groupIndex)(charsRndPosition) = tmpChar
 
                     End If
 
                     ' Decrease the number of available characters in the group by one
 
-                    charsLen(strIndex) -= 1
+                    charsLen(groupIndex) -= 1
                 End If
 
                 If indexLimit = 0 Then
@@ -305,10 +304,10 @@ Public NotInheritable Class DpApi
 
                 Else
 
-                    If indexLimit <> myIndex Then
+                    If indexLimit <> randomIndex Then
                         Dim tmp As Integer = charsIndexes(indexLimit)
-                        charsIndexes(indexLimit) = charsIndexes(myIndex)
-                        charsIndexes(myIndex) = tmp
+                        charsIndexes(indexLimit) = charsIndexes(randomIndex)
+                        charsIndexes(randomIndex) = tmp
                     End If
 
                     indexLimit -= 1

@@ -12,16 +12,16 @@ Public NotInheritable Class MsSql
     ''' applies only to commands this class builds from statement text, not to a caller's
     ''' SqlCommand.
     ''' </summary>
-    Private Shared _commantTimeout As Integer = 1800
+    Private Shared _commandTimeout As Integer = 1800
 
     Public Shared Property CommandTimeout() As Integer
         Get
-            Return _commantTimeout
+            Return _commandTimeout
         End Get
         Set(ByVal value As Integer)
             ' Not validated here. A negative value makes the next statement-text call fail when it
             ' is applied to SqlCommand.CommandTimeout, and 0 means no time limit.
-            _commantTimeout = value
+            _commandTimeout = value
         End Set
     End Property
 

@@ -11,14 +11,14 @@ Public NotInheritable Class OleDb
     ''' Value is in seconds, shared across all callers and separate from MsSql.CommandTimeout; 1800
     ''' is 30 minutes.
     ''' </summary>
-    Private Shared _commantTimeout As Integer = 1800
+    Private Shared _commandTimeout As Integer = 1800
 
     Public Shared Property CommandTimeout() As Integer
         Get
-            Return _commantTimeout
+            Return _commandTimeout
         End Get
         Set(ByVal value As Integer)
-            _commantTimeout = value
+            _commandTimeout = value
         End Set
     End Property
 

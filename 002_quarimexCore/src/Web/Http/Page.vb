@@ -622,7 +622,7 @@ Public NotInheritable Class Page
         ' With no current context this throws, and nothing here catches it.
         Dim context As HttpContext = HttpContext.Current
 
-        elements = context.Request.ServerVariables("URL").Split(CChar("/"))
+        elements = context.Request.ServerVariables("URL").Split("/"c)
 
         ' Only the value "off" gives http. Any other value, including an empty one, gives https.
         If StrComp(LCase(context.Request.ServerVariables("HTTPS")), "off") = 0 Then
@@ -673,7 +673,7 @@ Public NotInheritable Class Page
             ' "/app/page.aspx" gives "page.aspx", and a name ending in "/" gives an empty string.
             ' With no current context this throws.
             Dim scriptName As String = context.Request.ServerVariables("SCRIPT_NAME")
-            Dim elements As Array = scriptName.Split(CChar("/"))
+            Dim elements As Array = scriptName.Split("/"c)
 
             If elements.Length > 0 Then
                 sendBack = CStr(elements.GetValue(elements.Length - 1))
