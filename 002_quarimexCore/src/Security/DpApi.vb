@@ -344,9 +344,9 @@ Public NotInheritable Class DpApi
         Dim value As Long
         Do
             rng.GetBytes(buffer)
-            value = CLng(BitConverter.ToUInt32(buffer, 0))
+            value = BitConverter.ToUInt32(buffer, 0)
         Loop While value >= limit
-        Return CInt(CLng(minValue) + (value Mod range))
+        Return CInt(minValue + (value Mod range))
     End Function
 #End Region
 #End Region
